@@ -68,8 +68,8 @@ Public Class VCLoaderMain
         SetGPIODir(14)
 
         tmrStartUpdate.Enabled = False
-        SetStatus()
         CheckUpdate()
+        SetStatus()
     End Sub
 
     Private Sub AddCurrentKey(ByVal name As String, ByVal path As String)
@@ -211,7 +211,7 @@ Public Class VCLoaderMain
 
     Sub FindMike()
         Dim bFound = False
-        Dim timeNow = Timer
+        Dim timeNow = DateAndTime.Timer
         Dim searcher As ManagementObjectSearcher
         Dim instance As ManagementObject
         Dim collection As ManagementObjectCollection

@@ -244,9 +244,9 @@ Public Class frmMain
                 ' The bitrate must match the controller's bus.
                 If mVC_CAN.OpenDevice(USB2CAN.VciObjectId, Ixxat.Vci3.Bal.Can.CanBitrate.Cia250KBit) = True Then
 
-                    mVC_CAN.AddFilterID(VC_CLASSLIB.ID_MC_ACK_VC)
-                    mVC_CAN.AddFilterID(VC_CLASSLIB.ID_MC_DATA_VC)
-                    mVC_CAN.AddFilterID(VC_CLASSLIB.ID_MC_ERR_VC)
+                    mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.MC_ACK_VC)
+                    mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.MC_DATA_VC)
+                    mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.MC_ERR_VC)
                     mVC_CAN.AddFilterID(801)
                     mVC_CAN.AddFilterID(808)
 
@@ -341,9 +341,9 @@ Public Class frmMain
             If mVC_CAN.OpenDevice(USB2CAN.VciObjectId, Ixxat.Vci3.Bal.Can.CanBitrate.Cia250KBit) = True Then
 
 
-                mVC_CAN.AddFilterID(VC_CLASSLIB.ID_MC_ACK_VC)
-                mVC_CAN.AddFilterID(VC_CLASSLIB.ID_MC_DATA_VC)
-                mVC_CAN.AddFilterID(VC_CLASSLIB.ID_MC_ERR_VC)
+                mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.MC_ACK_VC)
+                mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.MC_DATA_VC)
+                mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.MC_ERR_VC)
                 mVC_CAN.AddFilterID(808)
                 mVC_CAN.AddFilterID(800)
                 mVC_CAN.AddFilterID(802)
@@ -389,7 +389,7 @@ Public Class frmMain
 
 #Region "ErrorPacket"
 
-                Case ID_MC_ERR_VC
+                Case CanID.MC_ERR_VC
                     Dim RxChanel As Byte = Data(0)
                     Dim subindex As Byte = Data(1)
                     'Error received
@@ -412,7 +412,7 @@ Public Class frmMain
 #End Region
 
 #Region "Feedback-Packet"
-                Case ID_MC_DATA_VC  'MC respond
+                Case CanID.MC_DATA_VC  'MC respond
 
                     Dim RxChanel As Byte = Data(0)
 
@@ -456,7 +456,7 @@ Public Class frmMain
 
 #Region "MC_ACK_VC"
 
-                Case ID_MC_ACK_VC   'MC_ACK_VC
+                Case CanID.MC_ACK_VC   'MC_ACK_VC
 
                     Dim MinorVersion As Byte
                     Dim MajorVersion As Byte
