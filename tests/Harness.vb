@@ -170,7 +170,7 @@ End Class
 
 ''' <summary>
 ''' Plays the speech engine: connects to 127.0.0.1:5511 and sends length-prefixed packets (version,
-''' packet number, direction, distance, command, mike state); keeps what the program sends back.
+''' packet number, direction, distance, command, mike state, and in version 2 confidence); keeps what the program sends back.
 ''' </summary>
 Class SpeechEngine
     Implements IDisposable
@@ -178,6 +178,7 @@ Class SpeechEngine
     Private ReadOnly Tcp As New TcpClient
     Private ReadOnly Packets As New List(Of Byte())
     Public PacketNumber As Byte
+    Public Confidence As Byte = 87
 
     Sub New()
         Tcp.Connect(IPAddress.Loopback, 5511)
@@ -203,6 +204,7 @@ Class SpeechEngine
             Optional mike As Byte = 0, Optional version As Byte = 1, Optional same As Boolean = False)
         If Not same Then PacketNumber = CByte((PacketNumber + 1) Mod 256)
         Dim payload() As Byte = {version, PacketNumber, direction, distance, command, mike}
+        If version = 2 Then payload = payload.Concat({Confidence}).ToArray()
         Tcp.GetStream().Write(BitConverter.GetBytes(payload.Length).Concat(payload).ToArray(), 0, payload.Length + 4)
         Thread.Sleep(100)
     End Sub

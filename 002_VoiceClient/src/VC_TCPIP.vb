@@ -152,6 +152,9 @@ Public Class VC_TCPIP
                   If dataSize = 0 AndAlso (messageStart = 7 Or messageStart = 6) Then
                      RaiseEvent MessageReceived(Me, infoData)
                   End If
+               ElseIf clientSocket.Poll(0, SelectMode.SelectRead) AndAlso clientSocket.Available = 0 Then
+                  ' Readable with nothing to read: the engine has closed the connection.
+                  Exit Do
                Else
                   Thread.Sleep(15)
                End If

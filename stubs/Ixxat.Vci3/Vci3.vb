@@ -47,6 +47,7 @@ Friend Class VciDeviceManager
 
     Private ReadOnly ChangeEvents As New List(Of AutoResetEvent)
     Private Watcher As Thread
+    Private LastState As String
 
     Public Function GetDeviceList() As IVciDeviceList Implements IVciDeviceManager.GetDeviceList
         Dim devices As New List(Of IVciDevice)
@@ -74,9 +75,10 @@ Friend Class VciDeviceManager
     Friend Sub AddEvent(ByVal changeEvent As AutoResetEvent)
         SyncLock ChangeEvents
             ChangeEvents.Add(changeEvent)
+            LastState = FileState()
             If Watcher Is Nothing Then
                 Watcher = New Thread(AddressOf Watch) With {.IsBackground = True}
-                Watcher.Start(FileState())
+                Watcher.Start()
             End If
         End SyncLock
     End Sub
@@ -87,13 +89,13 @@ Friend Class VciDeviceManager
         End SyncLock
     End Sub
 
-    Private Sub Watch(ByVal lastState As Object)
+    Private Sub Watch()
         Do
             Thread.Sleep(200)
-            Dim state As String = FileState()
-            If state <> CStr(lastState) Then
-                lastState = state
-                SyncLock ChangeEvents
+            SyncLock ChangeEvents
+                Dim state As String = FileState()
+                If state <> LastState Then
+                    LastState = state
                     For Each changeEvent As AutoResetEvent In ChangeEvents.ToArray()
                         Try
                             changeEvent.Set()
@@ -101,8 +103,8 @@ Friend Class VciDeviceManager
                             ChangeEvents.Remove(changeEvent)
                         End Try
                     Next
-                End SyncLock
-            End If
+                End If
+            End SyncLock
         Loop
     End Sub
 End Class
