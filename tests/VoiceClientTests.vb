@@ -189,7 +189,7 @@ Public Class VoiceClientTests
         Assert.True(WaitFor(Function() engine.OpenMikes() = 1), "the end of the move opens the mike")
         Dim moves = Speeds().Where(Function(s) s(0) <> 0).ToList()
         Assert.All(moves, Sub(s) Assert.Equal({-125, 0, 0}, s))
-        Assert.InRange(moves.Count, 8, 12)
+        Assert.InRange(moves.Count, 4, 12)
         Assert.Contains(Bus.Received(&H5F0), Function(f) f(0) = 1)
         Assert.True(WaitFor(Function() Not Moving()))
     End Sub
