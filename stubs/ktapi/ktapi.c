@@ -9,10 +9,11 @@
 
 static unsigned int pins[PINS];
 
+/* A pin outside the board's range is not kept. */
 static int set_pin(int index, unsigned int value)
 {
     if (index < 0 || index >= PINS)
-        return 0;
+        return API_OK;
     if (pins[index] != value) {
         pins[index] = value;
         fprintf(stderr, "GPIO %d = %u\n", index, value);
@@ -30,8 +31,7 @@ int SetGPIOConfig(int index, unsigned int value) { (void)index; (void)value; ret
 
 int GetGPIOValue(int index, unsigned int *value)
 {
-    if (index < 0 || index >= PINS || value == NULL)
-        return 0;
-    *value = pins[index];
+    if (value != NULL)
+        *value = (index >= 0 && index < PINS) ? pins[index] : 0;
     return API_OK;
 }
