@@ -31,6 +31,9 @@ Module Harness
         Settings().SetValue("Model", model)
     End Sub
 
+    ''' <summary>The thread whose message loop runs the form that StartForm started last.</summary>
+    Friend UiThread As Thread
+
     Function StartForm(Of T As Form)(create As Func(Of T)) As T
         Dim form As T = Nothing
         Dim shown As New ManualResetEvent(False)
@@ -40,6 +43,7 @@ Module Harness
                                  AddHandler form.FormClosed, Sub() shown.Set()
                                  Application.Run(form)
                              End Sub)
+        UiThread = ui
         ui.SetApartmentState(ApartmentState.STA)
         ui.IsBackground = True
         ui.Start()
@@ -61,8 +65,8 @@ Module Harness
         Return condition()
     End Function
 
-    ''' <summary>Answers the first-start dialog of type T as a user does, then presses OK.</summary>
-    Sub AnswerDialog(Of T As Form)(fill As Action(Of T))
+    ''' <summary>Answers the first-start dialog of type T as a user does, then presses OK (or Cancel).</summary>
+    Sub AnswerDialog(Of T As Form)(fill As Action(Of T), Optional cancel As Boolean = False)
         Dim answer As New Thread(Sub()
                                      Dim dialog As T = Nothing
                                      WaitFor(Function()
@@ -71,8 +75,26 @@ Module Harness
                                              End Function, 20000)
                                      dialog.Invoke(Sub()
                                                        fill(dialog)
-                                                       dialog.AcceptButton.PerformClick()
+                                                       Call If(cancel, dialog.CancelButton, dialog.AcceptButton).PerformClick()
                                                    End Sub)
+                                 End Sub)
+        answer.IsBackground = True
+        answer.Start()
+    End Sub
+
+    ''' <summary>Presses OK in each message box (under Mono a form of its own) shown in the next
+    ''' 10 seconds and adds its text to texts.</summary>
+    Sub AnswerMessageBoxes(texts As List(Of String))
+        Dim answer As New Thread(Sub()
+                                     Dim box As Form = Nothing
+                                     Do While WaitFor(Function()
+                                                          box = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible)
+                                                          Return box IsNot Nothing
+                                                      End Function, 10000)
+                                         texts.Add(CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)))
+                                         box.Invoke(Sub() box.AcceptButton.PerformClick())
+                                         WaitFor(Function() Not box.Visible)
+                                     Loop
                                  End Sub)
         answer.IsBackground = True
         answer.Start()

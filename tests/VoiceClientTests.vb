@@ -53,8 +53,16 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V1_FirstStartAsksSerialAndModelAndShowsThem()
+    Sub V1_FirstStartAsksSerialAndModelAndShowsThem_CancelQuits()
         StoreSerial(Nothing)
+        AnswerDialog(Of dgSelectModel)(Sub(d) d.edSeriennummer.Text = "A12345", cancel:=True)
+        Dim messages As New List(Of String)
+        AnswerMessageBoxes(messages)
+        Start()
+        Assert.True(WaitFor(Function() Not UiThread.IsAlive), "the program quits")
+        Assert.Equal({"Exit Program"}, messages)
+        Assert.Null(Settings().GetValue("SerialNumber"))
+
         AnswerDialog(Of dgSelectModel)(Sub(d)
                                            d.edSeriennummer.Text = "A12345"
                                            d.rdARTipsolo.Checked = True

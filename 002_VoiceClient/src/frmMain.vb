@@ -189,6 +189,7 @@ Public Class frmMain
                 If xdlg.ShowDialog = DialogResult.Cancel Then
                     MsgBox("Exit Program")
                     Application.Exit()
+                    Exit Sub
                 Else
                     tmp = xdlg.edSeriennummer.Text
 
@@ -969,8 +970,8 @@ Public Class frmMain
         TIMER_INPUT_TIMEOUT.Enabled = False
         TIMER_SEND_DATA.Enabled = False
 
-        mVC_TCPIP.StopListener()
-        mVC_CAN.CloseAll()
+        mVC_TCPIP?.StopListener()
+        mVC_CAN?.CloseAll()
         ClearStatus()
 
         PrintToLogFile(Now.ToString() & ": Shutdown")
