@@ -158,6 +158,8 @@ Public Class VoiceClientTests
             File.WriteAllBytes(config, {CByte(1), CByte(3)})
             Start()
             Assert.Equal("3", Client.lblSpeed.Text)
+            Assert.Equal(100, CInt(SPEEDSETTINGS(2, 3)))
+            Assert.Equal(4000S, DURATION(5, 1))
             CloseForm(Client)
         Finally
             File.Delete(config)

@@ -1069,7 +1069,7 @@ Public Class frmMain
 
                 ' Version 0 reads 18 SBytes (for each of columns 1 to 6, speed index 1 to 3) and
                 ' then 30 Int16 values (for each column, distance index 1 to 5). Version 1 reads
-                ' only the selected speed and returns without filling either table.
+                ' only the selected speed; both tables then get the defaults below.
                 Dim Version As Byte = time_config.ReadByte
 
                 'Get speeds
@@ -1102,7 +1102,7 @@ Public Class frmMain
 
                 time_config.Close()
 
-                Return True
+                If Version <> 1 Then Return True
 
             End If
 
@@ -1110,8 +1110,8 @@ Public Class frmMain
 
         End Try
 
-        ' Defaults are used when there is no file or when reading throws. They overwrite anything
-        ' read before. Speed index 1/2/3 gives 75/100/125, which stays within SByte.
+        ' Defaults are used when there is no file, for a version-1 file or when reading throws. They
+        ' overwrite anything read before. Speed index 1/2/3 gives 75/100/125, which stays within SByte.
         For i = 1 To 6
             For j = 1 To 3
                 SPEEDSETTINGS(j, i) = 50 + (j * 25)
