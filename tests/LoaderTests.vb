@@ -14,8 +14,16 @@ Public Class LoaderTests
     End Function
 
     <Fact>
-    Sub L1_FirstStartAsksSerialAndModelStoresThemPackedAndShowsThem()
+    Sub L1_FirstStartAsksSerialAndModelStoresThemPackedAndShowsThem_EmptySerialQuits()
         StoreSerial(Nothing)
+        AnswerDialog(Of dgSelectModel)(Sub(d) d.edSeriennummer.Text = "")
+        Dim messages As New List(Of String)
+        AnswerMessageBoxes(messages)
+        StartLoader()
+        Assert.True(WaitFor(Function() Not UiThread.IsAlive), "the loader quits")
+        Assert.Equal({"Exit Program"}, messages)
+        Assert.Null(Settings().GetValue("SerialNumber"))
+
         AnswerDialog(Of dgSelectModel)(Sub(d)
                                            d.edSeriennummer.Text = "A12345"
                                            d.rdARTipsolo.Checked = True
@@ -46,7 +54,7 @@ Public Class LoaderTests
     End Sub
 
     <Fact>
-    Sub L3_UpdateFromStickReplacesCopiesBlinksAndEndsWithLed5()
+    Sub L3_UpdateFromStickReplacesCopiesBlinksAndEndsWithLed5_FailedCopyIsShown()
         StoreSerial("1000")
         NewWorkDir()
         For Each folder In {"e:\odp-s3", "e:\vc", "e:\vcloader", "d:\vc"}
@@ -65,6 +73,17 @@ Public Class LoaderTests
         Assert.Equal("new", File.ReadAllText("d:\vcloader/vcloader.exe"))
         Assert.False(File.Exists("d:\vc/old.txt"))
         Assert.True(Pin(5))
+        CloseForm(loader)
+
+        File.WriteAllText("e:\vcloader/vcloader.exe", "newer")
+        Dim messages As New List(Of String)
+        AnswerMessageBoxes(messages)
+        Using File.Open("e:\vc/voiceclient.exe", FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            loader = StartForm(Function() New VCLoaderMain)
+            Assert.True(WaitFor(Function() loader.lblStatus.Text = "Update complete"))
+        End Using
+        Assert.Single(messages)
+        Assert.Equal("newer", File.ReadAllText("d:\vcloader/vcloader.exe"))
         CloseForm(loader)
     End Sub
 

@@ -21,9 +21,10 @@ Public Class VCLoaderMain
 
         If SN = "" Then
             Dim dgSelectModel As New dgSelectModel
-            If dgSelectModel.ShowDialog() = DialogResult.Cancel Then
+            If dgSelectModel.ShowDialog() = DialogResult.Cancel OrElse Trim(dgSelectModel.edSeriennummer.Text) = "" Then
                 MsgBox("Exit Program")
                 Application.Exit()
+                Exit Sub
             Else
                 SN = dgSelectModel.edSeriennummer.Text
                 If dgSelectModel.rdStandard.Checked = True Then Model = 0 Else Model = 1
@@ -46,6 +47,7 @@ Public Class VCLoaderMain
 
         regKey.SetValue("SerialNumber", Serial_Number)
         regKey.SetValue("Model", Model)
+        regKey.Close()
 
         Try
             If KTAPI.KT_API_Open(KTAPI._API_sf.sfInternal) = KTAPI._API_StatusEnum._API_se_OK Then
@@ -118,18 +120,26 @@ Public Class VCLoaderMain
 
     Private Sub DoUpdate()
         If IO.Directory.Exists("e:\odp-s3") Then
-            If IO.Directory.Exists("d:\odp-s3") Then
-                My.Computer.FileSystem.DeleteDirectory("d:\odp-s3", FileIO.DeleteDirectoryOption.DeleteAllContents)
-            End If
-            IO.Directory.CreateDirectory("d:\odp-s3")
-            My.Computer.FileSystem.CopyDirectory("e:\odp-s3", "d:\odp-s3", True)
+            Try
+                If IO.Directory.Exists("d:\odp-s3") Then
+                    My.Computer.FileSystem.DeleteDirectory("d:\odp-s3", FileIO.DeleteDirectoryOption.DeleteAllContents)
+                End If
+                IO.Directory.CreateDirectory("d:\odp-s3")
+                My.Computer.FileSystem.CopyDirectory("e:\odp-s3", "d:\odp-s3", True)
+            Catch ex As Exception
+                MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace)
+            End Try
         End If
         If IO.Directory.Exists("e:\vc") Then
-            If IO.Directory.Exists("d:\vc") Then
-                My.Computer.FileSystem.DeleteDirectory("d:\vc", FileIO.DeleteDirectoryOption.DeleteAllContents)
-            End If
-            IO.Directory.CreateDirectory("d:\vc")
-            My.Computer.FileSystem.CopyDirectory("e:\vc", "d:\vc", True)
+            Try
+                If IO.Directory.Exists("d:\vc") Then
+                    My.Computer.FileSystem.DeleteDirectory("d:\vc", FileIO.DeleteDirectoryOption.DeleteAllContents)
+                End If
+                IO.Directory.CreateDirectory("d:\vc")
+                My.Computer.FileSystem.CopyDirectory("e:\vc", "d:\vc", True)
+            Catch ex As Exception
+                MsgBox(ex.Message & vbCrLf & vbCrLf & ex.StackTrace)
+            End Try
         End If
         Me.Text = Application.StartupPath.ToLower & " - " & "d:\vcloader"
         If Not (Application.StartupPath.ToLower = "d:\vcloader") Then
@@ -229,9 +239,11 @@ Public Class VCLoaderMain
                 End If
             Next instance
 
-            searcher.Dispose()
         Catch ex As Exception
 
+        Finally
+            If collection IsNot Nothing Then collection.Dispose()
+            If searcher IsNot Nothing Then searcher.Dispose()
         End Try
 
         If bFound <> MIKE_CONNECTED Then
