@@ -82,15 +82,18 @@ Module Harness
         answer.Start()
     End Sub
 
+    Private Answering As List(Of String)
+
     ''' <summary>Presses OK in each message box (under Mono a form of its own) shown in the next
-    ''' 10 seconds and adds its text to texts.</summary>
+    ''' 10 seconds, or until the next call, and adds its text to texts.</summary>
     Sub AnswerMessageBoxes(texts As List(Of String))
+        Answering = texts
         Dim answer As New Thread(Sub()
                                      Dim box As Form = Nothing
                                      Do While WaitFor(Function()
                                                           box = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible)
-                                                          Return box IsNot Nothing
-                                                      End Function, 10000)
+                                                          Return box IsNot Nothing OrElse Answering IsNot texts
+                                                      End Function, 10000) AndAlso Answering Is texts
                                          texts.Add(CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)))
                                          box.Invoke(Sub() box.AcceptButton.PerformClick())
                                          WaitFor(Function() Not box.Visible)

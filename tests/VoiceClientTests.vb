@@ -53,7 +53,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V1_FirstStartAsksSerialAndModelAndShowsThem_CancelQuits()
+    Sub V1_FirstStartAsksSerialAndModelAndShowsThem_CancelOrEmptySerialQuits()
         StoreSerial(Nothing)
         AnswerDialog(Of dgSelectModel)(Sub(d) d.edSeriennummer.Text = "A12345", cancel:=True)
         Dim messages As New List(Of String)
@@ -61,6 +61,12 @@ Public Class VoiceClientTests
         Start()
         Assert.True(WaitFor(Function() Not UiThread.IsAlive), "the program quits")
         Assert.Equal({"Exit Program"}, messages)
+        Assert.Null(Settings().GetValue("SerialNumber"))
+
+        AnswerDialog(Of dgSelectModel)(Sub(d) d.edSeriennummer.Text = "")
+        Start()
+        Assert.True(WaitFor(Function() Not UiThread.IsAlive), "an empty serial quits as well")
+        Assert.Equal({"Exit Program", "Exit Program"}, messages)
         Assert.Null(Settings().GetValue("SerialNumber"))
 
         AnswerDialog(Of dgSelectModel)(Sub(d)

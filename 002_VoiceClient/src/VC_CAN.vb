@@ -140,9 +140,14 @@ Public Class VC_CAN
         Try
             Dim device As Ixxat.Vci3.IVciDevice
             Dim devMgr As Ixxat.Vci3.IVciDeviceManager
+            Dim lastList As Ixxat.Vci3.IVciDeviceList = deviceList
             _DeviceList.Clear()
             devMgr = Ixxat.Vci3.VciServer.GetDeviceManager
             deviceList = devMgr.GetDeviceList()
+            ' The change event moves to the new list before the last one is released.
+            deviceList.AssignEvent(changeEvent)
+            If lastList IsNot Nothing Then lastList.Dispose()
+            devMgr.Dispose()
             Dim lEnum As IEnumerator
             lEnum = deviceList.GetEnumerator()
             lEnum.Reset()       ' enumerator starts BEFORE the 1st element --> reset() is needed
@@ -291,6 +296,10 @@ Public Class VC_CAN
             DisposeVciObject(mReader)
             mReader = Nothing
         End If
+        If mRxEvent IsNot Nothing Then
+            mRxEvent.Dispose()
+            mRxEvent = Nothing
+        End If
         If mWriter IsNot Nothing Then
             DisposeVciObject(mWriter)
             mWriter = Nothing
@@ -306,6 +315,7 @@ Public Class VC_CAN
         End If
 
         DisposeVciObject(mDevice)
+        mDevice = Nothing
     End Sub
 
     Private Sub DisposeVciObject(ByVal obj As Object)
@@ -395,12 +405,13 @@ Public Class VC_CAN
     Private Function InitSocket(
         ByVal canNo As Byte, _
      ByVal BitRate As Ixxat.Vci3.Bal.Can.CanBitrate) As Boolean
+        Dim baOj As Ixxat.Vci3.Bal.IBalObject = Nothing
         Try
 
             Dim typeChannel As Type = GetType(Ixxat.Vci3.Bal.Can.ICanChannel)        ' This type will open a communication channel controller)
             If mDevice IsNot Nothing Then       ' is a device selected?
 
-                Dim baOj As Ixxat.Vci3.Bal.IBalObject = mDevice.OpenBusAccessLayer
+                baOj = mDevice.OpenBusAccessLayer
 
                 ' The channel gets a receive FIFO of 2048 messages and a transmit FIFO of 4, and
                 ' it is not opened exclusively.
@@ -447,6 +458,9 @@ Public Class VC_CAN
         Catch ex As Exception
             MsgBox(ex.Message & vbNewLine & vbNewLine & ex.StackTrace)
             Return False
+        Finally
+            ' The channel and the control stay open without the bus access layer.
+            DisposeVciObject(baOj)
         End Try
 
 

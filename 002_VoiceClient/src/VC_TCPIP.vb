@@ -55,8 +55,12 @@ Public Class VC_TCPIP
                client.structThread = New Thread(AddressOf ReadSocket)
 
                'Add client details.
-               dataHolder.Add(ID, client)
+               SyncLock dataHolder
+                  dataHolder.Add(ID, client)
+               End SyncLock
 
+               ' Set before the reader starts, so the loop does not accept again meanwhile.
+               WAITING_FOR_CLIENT = False
                client.structThread.Start(ID)
             Else
                Thread.Sleep(5)
@@ -76,7 +80,8 @@ Public Class VC_TCPIP
             tcpLsn.Stop()
 
             'Close all of the active threads.
-            For Each o As Object In dataHolder.Values
+            ' A copy, since each reader removes its own entry when its socket closes.
+            For Each o As Object In New ArrayList(dataHolder.Values)
                client = CType(o, VC_CLASSLIB.ClientData)
 
                If client.structSocket.Connected = True Then
@@ -137,13 +142,14 @@ Public Class VC_TCPIP
                   readPosition = 0
                   'Get all of the packets for a msg.
                   Do While dataSize > 0
-                     received = clientSocket.Receive(infoData, readPosition, Math.Min(dataSize, client.DataSize), SocketFlags.None)
+                     received = clientSocket.Receive(infoData, readPosition, Math.Min(dataSize, infoData.Length - readPosition), SocketFlags.None)
                      ' Zero bytes means the peer closed; dataSize stays above zero, so the partial
                      ' message is not raised.
                      If received = 0 Then Exit Do
 
                      dataSize -= received
-                     readPosition += received
+                     ' A longer message wraps round the buffer; it is dropped below.
+                     readPosition = (readPosition + received) Mod infoData.Length
                   Loop
 
                   ' Only messages that declare 6 or 7 bytes are raised; others are read in full
@@ -179,18 +185,23 @@ Public Class VC_TCPIP
       WAITING_FOR_CLIENT = True
       infoData = Nothing
 
-      dataHolder.Remove(ID)
+      clientSocket.Close()
+      SyncLock dataHolder
+         dataHolder.Remove(ID)
+      End SyncLock
    End Sub
    Public Sub MessageSend(ByVal Data() As Byte)
       Dim client As VC_CLASSLIB.ClientData
-      For Each obj As Object In dataHolder.Values
-         client = CType(obj, VC_CLASSLIB.ClientData)
+      SyncLock dataHolder
+         For Each obj As Object In dataHolder.Values
+            client = CType(obj, VC_CLASSLIB.ClientData)
 
-         Try
-            client.structSocket.Send(Data)
-         Catch ex As Exception
-         End Try
-      Next
+            Try
+               client.structSocket.Send(Data)
+            Catch ex As Exception
+            End Try
+         Next
+      End SyncLock
    End Sub
    Private Sub CloseTheThread(ByVal ID As Integer)
       Dim client As VC_CLASSLIB.ClientData

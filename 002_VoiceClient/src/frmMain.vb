@@ -186,7 +186,7 @@ Public Class frmMain
             If tmp = "" Then
                 Dim xdlg As New dgSelectModel
 
-                If xdlg.ShowDialog = DialogResult.Cancel Then
+                If xdlg.ShowDialog = DialogResult.Cancel OrElse Trim(xdlg.edSeriennummer.Text) = "" Then
                     MsgBox("Exit Program")
                     Application.Exit()
                     Exit Sub
@@ -1060,11 +1060,12 @@ Public Class frmMain
 #Region "LoadConfigFile"
 
     Private Function LoadConfigFile() As Boolean
+        Dim stream_reader As IO.FileStream = Nothing
 
         Try
             If System.IO.File.Exists(Application.StartupPath & "\VoiceClient.cfg") Then
 
-                Dim stream_reader As IO.FileStream = New IO.FileStream(Application.StartupPath & "\VoiceClient.cfg", IO.FileMode.Open)
+                stream_reader = New IO.FileStream(Application.StartupPath & "\VoiceClient.cfg", IO.FileMode.Open)
                 Dim time_config As IO.BinaryReader = New IO.BinaryReader(stream_reader)
 
                 ' Version 0 reads 18 SBytes (for each of columns 1 to 6, speed index 1 to 3) and
@@ -1107,7 +1108,8 @@ Public Class frmMain
             End If
 
         Catch
-
+            ' A short file ends up here: it is closed, and the defaults below are used.
+            If stream_reader IsNot Nothing Then stream_reader.Close()
         End Try
 
         ' Defaults are used when there is no file, for a version-1 file or when reading throws. They

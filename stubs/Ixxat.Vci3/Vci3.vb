@@ -27,6 +27,7 @@ Public NotInheritable Class VciServer
 End Class
 
 Public Interface IVciDeviceManager
+    Inherits IDisposable
     Function GetDeviceList() As IVciDeviceList
 End Interface
 
@@ -59,6 +60,10 @@ Friend Class VciDeviceManager
         End If
         Return New VciDeviceList(Me, devices)
     End Function
+
+    ' Every caller shares this one manager, so a caller's Dispose leaves it running.
+    Public Sub Dispose() Implements IDisposable.Dispose
+    End Sub
 
     Private Shared Function DevicesFile() As String
         Return VciServer.Setting("VCI_DEVICES_FILE", "vci-devices.txt")
@@ -174,6 +179,7 @@ End Class
 Namespace Bal
 
     Public Interface IBalObject
+        Inherits IDisposable
         Function OpenSocket(ByVal portNumber As Byte, ByVal socketType As Type) As Object
     End Interface
 
@@ -190,6 +196,10 @@ Namespace Bal
             If socketType Is GetType(Can.ICanControl) Then Return New Can.CanControl(Me)
             Throw New NotSupportedException(socketType.FullName)
         End Function
+
+        ' The sockets opened here keep the line state, so there is nothing to release.
+        Public Sub Dispose() Implements IDisposable.Dispose
+        End Sub
     End Class
 
 End Namespace
