@@ -246,20 +246,6 @@ End Module
 
 Module KTAPI
 
-    ''' <summary>
-    ''' frmMain's names for the pins of GPIO_Port.
-    ''' </summary>
-    Friend Enum VCGPIO As Byte
-        INTERFACE_OPEN = GPIO_Port.LEDReady
-        JOYSTICK_R0 = GPIO_Port.LEDSpeed1
-        JOYSTICK_R1 = GPIO_Port.LEDSpeed2
-        JOYSTICK_R2 = GPIO_Port.LEDSpeed3
-        COM_MOUSE = GPIO_Port.LEDMikeOpen
-        COM_KEYBOARD = GPIO_Port.LEDHeadset
-        MC_CONNECTION_OK = GPIO_Port.LEDConnected
-        ENABLE = GPIO_Port.Enable
-    End Enum
-
     Public Class Define
 
         ''' <summary>

@@ -82,7 +82,7 @@ Public Class frmMain
         Get
 
             If KTapiAvailable Then
-                Return KTAPI.GetGPIOState(14)
+                Return KTAPI.GetGPIOState(GPIO_Port.Enable)
             End If
 
             Return False
@@ -101,13 +101,13 @@ Public Class frmMain
 
             If (VC_CLASSLIB.KTapiAvailable) Then
 
-                If value <> KTAPI.GetGPIOState(14) Then
+                If value <> KTAPI.GetGPIOState(GPIO_Port.Enable) Then
 
                     If value Then
-                        KTAPI.GPIOON(14)
+                        KTAPI.GPIOON(GPIO_Port.Enable)
                         mVC_CAN.Send_SV_DATA_SB(1)
                     Else
-                        KTAPI.GPIOOFF(14)
+                        KTAPI.GPIOOFF(GPIO_Port.Enable)
                         mVC_CAN.Send_SV_DATA_SB(0)
                     End If
 
@@ -288,14 +288,14 @@ Public Class frmMain
             PrintToLogFile(Now.ToString & ": System started")
 
             'Set DIO
-            KTAPI.SetGPIODir(KTAPI.VCGPIO.INTERFACE_OPEN)
-            KTAPI.SetGPIODir(KTAPI.VCGPIO.JOYSTICK_R0)
-            KTAPI.SetGPIODir(KTAPI.VCGPIO.JOYSTICK_R1)
-            KTAPI.SetGPIODir(KTAPI.VCGPIO.JOYSTICK_R2)
-            KTAPI.SetGPIODir(KTAPI.VCGPIO.COM_MOUSE)
-            KTAPI.SetGPIODir(KTAPI.VCGPIO.COM_KEYBOARD)
-            KTAPI.SetGPIODir(KTAPI.VCGPIO.MC_CONNECTION_OK)
-            KTAPI.SetGPIODir(KTAPI.VCGPIO.ENABLE)
+            KTAPI.SetGPIODir(GPIO_Port.LEDReady)
+            KTAPI.SetGPIODir(GPIO_Port.LEDSpeed1)
+            KTAPI.SetGPIODir(GPIO_Port.LEDSpeed2)
+            KTAPI.SetGPIODir(GPIO_Port.LEDSpeed3)
+            KTAPI.SetGPIODir(GPIO_Port.LEDMikeOpen)
+            KTAPI.SetGPIODir(GPIO_Port.LEDHeadset)
+            KTAPI.SetGPIODir(GPIO_Port.LEDConnected)
+            KTAPI.SetGPIODir(GPIO_Port.Enable)
 
 
             'Copy loader
@@ -1317,33 +1317,33 @@ Public Class frmMain
                 Try
                     ' The line needs both the CAN interface and the speech engine.
                     If VC_CLASSLIB.INTERFACE_CONNECTED And VC_CLASSLIB.CONN_STATE_SE Then
-                        KTAPI.GPIOON(KTAPI.VCGPIO.INTERFACE_OPEN)
+                        KTAPI.GPIOON(GPIO_Port.LEDReady)
                     Else
-                        KTAPI.GPIOOFF(KTAPI.VCGPIO.INTERFACE_OPEN)
+                        KTAPI.GPIOOFF(GPIO_Port.LEDReady)
                     End If
 
 
-                    ' Thermometer display: speed 1 lights R0, speed 2 lights R0 and R1, speed 3
-                    ' lights all three.
+                    ' Thermometer display: speed 1 lights LEDSpeed1, speed 2 lights LEDSpeed1 and
+                    ' LEDSpeed2, speed 3 lights all three.
                     Select Case SELECTED_SPEED_INDEX
 
                         Case 1
                             ' Speed 1
-                            KTAPI.GPIOON(KTAPI.VCGPIO.JOYSTICK_R0)
-                            KTAPI.GPIOOFF(KTAPI.VCGPIO.JOYSTICK_R1)
-                            KTAPI.GPIOOFF(KTAPI.VCGPIO.JOYSTICK_R2)
+                            KTAPI.GPIOON(GPIO_Port.LEDSpeed1)
+                            KTAPI.GPIOOFF(GPIO_Port.LEDSpeed2)
+                            KTAPI.GPIOOFF(GPIO_Port.LEDSpeed3)
 
                         Case 2
                             ' speed 2
-                            KTAPI.GPIOON(KTAPI.VCGPIO.JOYSTICK_R0)
-                            KTAPI.GPIOON(KTAPI.VCGPIO.JOYSTICK_R1)
-                            KTAPI.GPIOOFF(KTAPI.VCGPIO.JOYSTICK_R2)
+                            KTAPI.GPIOON(GPIO_Port.LEDSpeed1)
+                            KTAPI.GPIOON(GPIO_Port.LEDSpeed2)
+                            KTAPI.GPIOOFF(GPIO_Port.LEDSpeed3)
 
                         Case 3
                             'speed 3
-                            KTAPI.GPIOON(KTAPI.VCGPIO.JOYSTICK_R0)
-                            KTAPI.GPIOON(KTAPI.VCGPIO.JOYSTICK_R1)
-                            KTAPI.GPIOON(KTAPI.VCGPIO.JOYSTICK_R2)
+                            KTAPI.GPIOON(GPIO_Port.LEDSpeed1)
+                            KTAPI.GPIOON(GPIO_Port.LEDSpeed2)
+                            KTAPI.GPIOON(GPIO_Port.LEDSpeed3)
 
 
                     End Select
@@ -1353,26 +1353,26 @@ Public Class frmMain
 
                         Case 2
                             'Mike in use
-                            KTAPI.GPIOOFF(KTAPI.VCGPIO.COM_MOUSE)
+                            KTAPI.GPIOOFF(GPIO_Port.LEDMikeOpen)
                         Case 4
                             'mike open
-                            KTAPI.GPIOON(KTAPI.VCGPIO.COM_MOUSE)
+                            KTAPI.GPIOON(GPIO_Port.LEDMikeOpen)
 
                     End Select
 
                     If MIKE_CONNECTED Then
-                        KTAPI.GPIOON(KTAPI.VCGPIO.COM_KEYBOARD)
+                        KTAPI.GPIOON(GPIO_Port.LEDHeadset)
                     Else
-                        KTAPI.GPIOOFF(KTAPI.VCGPIO.COM_KEYBOARD)
+                        KTAPI.GPIOOFF(GPIO_Port.LEDHeadset)
                     End If
 
                     Select Case VC_CLASSLIB.CONN_STATE_MC
 
                         Case VC_CLASSLIB.ConnectionState.Connected
-                            KTAPI.GPIOON(KTAPI.VCGPIO.MC_CONNECTION_OK)
+                            KTAPI.GPIOON(GPIO_Port.LEDConnected)
 
                         Case Else
-                            KTAPI.GPIOOFF(KTAPI.VCGPIO.MC_CONNECTION_OK)
+                            KTAPI.GPIOOFF(GPIO_Port.LEDConnected)
 
                     End Select
 
@@ -1422,13 +1422,13 @@ Public Class frmMain
             If VC_CLASSLIB.KTapiAvailable Then
 
                 'LED's
-                KTAPI.GPIOOFF(KTAPI.VCGPIO.JOYSTICK_R0)
-                KTAPI.GPIOOFF(KTAPI.VCGPIO.JOYSTICK_R1)
-                KTAPI.GPIOOFF(KTAPI.VCGPIO.JOYSTICK_R2)
-                KTAPI.GPIOOFF(KTAPI.VCGPIO.INTERFACE_OPEN)
-                KTAPI.GPIOOFF(KTAPI.VCGPIO.COM_MOUSE)
-                KTAPI.GPIOOFF(KTAPI.VCGPIO.MC_CONNECTION_OK)
-                KTAPI.GPIOOFF(KTAPI.VCGPIO.COM_KEYBOARD)
+                KTAPI.GPIOOFF(GPIO_Port.LEDSpeed1)
+                KTAPI.GPIOOFF(GPIO_Port.LEDSpeed2)
+                KTAPI.GPIOOFF(GPIO_Port.LEDSpeed3)
+                KTAPI.GPIOOFF(GPIO_Port.LEDReady)
+                KTAPI.GPIOOFF(GPIO_Port.LEDMikeOpen)
+                KTAPI.GPIOOFF(GPIO_Port.LEDConnected)
+                KTAPI.GPIOOFF(GPIO_Port.LEDHeadset)
 
                 Enable = False
 
