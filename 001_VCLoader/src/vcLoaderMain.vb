@@ -60,14 +60,14 @@ Public Class VCLoaderMain
             KTapiAvailable = False
         End Try
 
-        SetGPIODir(5)
-        SetGPIODir(1)
-        SetGPIODir(0)
-        SetGPIODir(3)
-        SetGPIODir(16)
-        SetGPIODir(4)
-        SetGPIODir(2)
-        SetGPIODir(14)
+        SetGPIODir(GPIO.LEDReady)
+        SetGPIODir(GPIO.LEDSpeed1)
+        SetGPIODir(GPIO.LEDSpeed2)
+        SetGPIODir(GPIO.LEDSpeed3)
+        SetGPIODir(GPIO.LEDMikeOpen)
+        SetGPIODir(GPIO.LEDHeadset)
+        SetGPIODir(GPIO.LEDConnected)
+        SetGPIODir(GPIO.Enable)
 
         tmrStartUpdate.Enabled = False
         CheckUpdate()
@@ -161,10 +161,10 @@ Public Class VCLoaderMain
         tmrBlink.Enabled = False
         ClearStatus()
         If KTapiAvailable Then
-            GPIOON(5)
+            GPIOON(GPIO.LEDReady)
         Else
             If MiAPIAvailable Then
-                GPIOON(5)
+                GPIOON(MIAPI_GPIO_Port.LEDReady)
             End If
         End If
 
@@ -194,24 +194,24 @@ Public Class VCLoaderMain
 
     Private Sub ClearStatus()
         If KTapiAvailable Then
-            GPIOOFF(1)
-            GPIOOFF(0)
-            GPIOOFF(3)
-            GPIOOFF(5)
-            GPIOOFF(16)
-            GPIOOFF(2)
-            GPIOOFF(4)
-            GPIOOFF(14)
+            GPIOOFF(GPIO.LEDSpeed1)
+            GPIOOFF(GPIO.LEDSpeed2)
+            GPIOOFF(GPIO.LEDSpeed3)
+            GPIOOFF(GPIO.LEDReady)
+            GPIOOFF(GPIO.LEDMikeOpen)
+            GPIOOFF(GPIO.LEDConnected)
+            GPIOOFF(GPIO.LEDHeadset)
+            GPIOOFF(GPIO.Enable)
         Else
             If MiAPIAvailable Then
-                GPIOOFF(1)
-                GPIOOFF(2)
-                GPIOOFF(3)
-                GPIOOFF(5)
-                GPIOOFF(7)
-                GPIOOFF(4)
-                GPIOOFF(6)
-                GPIOOFF(8)
+                GPIOOFF(MIAPI_GPIO_Port.LEDSpeed1)
+                GPIOOFF(MIAPI_GPIO_Port.LEDSpeed2)
+                GPIOOFF(MIAPI_GPIO_Port.LEDSpeed3)
+                GPIOOFF(MIAPI_GPIO_Port.LEDReady)
+                GPIOOFF(MIAPI_GPIO_Port.LEDMikeOpen)
+                GPIOOFF(MIAPI_GPIO_Port.LEDConnected)
+                GPIOOFF(MIAPI_GPIO_Port.LEDHeadset)
+                GPIOOFF(MIAPI_GPIO_Port.Enable)
             End If
         End If
 
@@ -259,16 +259,16 @@ Public Class VCLoaderMain
         LEDOnState = Not LEDOnState
         If KTapiAvailable Then
             If LEDOnState Then
-                GPIOON(16)
+                GPIOON(GPIO.LEDMikeOpen)
             Else
-                GPIOOFF(16)
+                GPIOOFF(GPIO.LEDMikeOpen)
             End If
         Else
             If MiAPIAvailable Then
                 If LEDOnState Then
-                    GPIOON(7)
+                    GPIOON(MIAPI_GPIO_Port.LEDMikeOpen)
                 Else
-                    GPIOOFF(7)
+                    GPIOOFF(MIAPI_GPIO_Port.LEDMikeOpen)
                 End If
             End If
         End If
@@ -283,10 +283,10 @@ Public Class VCLoaderMain
             SetLabelText(Me, lblStatus, "Headset found")
             RunApplication()
             If KTapiAvailable Then
-                GPIOON(4)
+                GPIOON(GPIO.LEDHeadset)
             Else
                 If MiAPIAvailable Then
-                    GPIOON(6)
+                    GPIOON(MIAPI_GPIO_Port.LEDHeadset)
                 End If
             End If
             Application.Exit()
@@ -296,18 +296,18 @@ Public Class VCLoaderMain
             CheckUpdate()
             If LEDOnState Then
                 If KTapiAvailable Then
-                    GPIOON(4)
+                    GPIOON(GPIO.LEDHeadset)
                 Else
                     If MiAPIAvailable Then
-                        GPIOON(6)
+                        GPIOON(MIAPI_GPIO_Port.LEDHeadset)
                     End If
                 End If
             Else
                 If KTapiAvailable Then
-                    GPIOOFF(4)
+                    GPIOOFF(GPIO.LEDHeadset)
                 Else
                     If MiAPIAvailable Then
-                        GPIOOFF(6)
+                        GPIOOFF(MIAPI_GPIO_Port.LEDHeadset)
                     End If
                 End If
             End If
