@@ -189,7 +189,7 @@ Public Class VCLoaderMain
     Private Sub SetStatus()
         ClearStatus()
         SetLabelText(Me, lblSNVC, Serial_Number.ToString)
-        SetLabelText(Me, lblVerVC, CByte(3).ToString & "." & CByte(0).ToString & "." & CByte(0).ToString)
+        SetLabelText(Me, lblVerVC, SW_VC_MAIN.ToString & "." & SW_VC_SUB.ToString & "." & SW_VC_REV.ToString)
     End Sub
 
     Private Sub ClearStatus()

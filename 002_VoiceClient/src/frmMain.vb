@@ -1397,7 +1397,7 @@ Public Class frmMain
             VC_CLASSLIB.SetLabelText(Me, lblHeadSetState, MIKE_CONNECTED.ToString)
             VC_CLASSLIB.SetLabelText(Me, lblUSB2CANState, VC_CLASSLIB.INTERFACE_CONNECTED.ToString)
             VC_CLASSLIB.SetLabelText(Me, lblSEState, VC_CLASSLIB.CONN_STATE_SE.ToString)
-            VC_CLASSLIB.SetLabelText(Me, lblVerVC, 3.ToString & "." & 0.ToString & "." & 0.ToString)
+            VC_CLASSLIB.SetLabelText(Me, lblVerVC, SW_VC_MAIN.ToString & "." & SW_VC_SUB.ToString & "." & SW_VC_REV.ToString)
 
             If VC_CLASSLIB.Model = 0 Then
                 VC_CLASSLIB.SetLabelText(Me, lblModel, "Standard")
