@@ -18,7 +18,7 @@ Public Class VC_TCPIP
          ' A second call is ignored while the listener exists.
          If tcpLsn Is Nothing = True Then
             SIGNAL_EXIT = False
-            tcpLsn = New System.Net.Sockets.TcpListener(IPAddress.Parse("127.0.0.1"), 5511)
+            tcpLsn = New System.Net.Sockets.TcpListener(IPAddress.Parse(VC_CLASSLIB.IP_ADRESS), VC_CLASSLIB.IP_PORT)
             tcpLsn.Start()
 
             tcpThd = New Thread(AddressOf WaitingForClient)

@@ -248,12 +248,12 @@ Public Class frmMain
                     mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.MC_ACK_VC)
                     mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.MC_DATA_VC)
                     mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.MC_ERR_VC)
-                    mVC_CAN.AddFilterID(801)
-                    mVC_CAN.AddFilterID(808)
+                    mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.VC_DATA_MC)
+                    mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.VCA_INIT_MC)
 
-                    mVC_CAN.AddFilterID(800)
-                    mVC_CAN.AddFilterID(802)
-                    mVC_CAN.AddFilterID(1520)
+                    mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.VC_INIT_MC)
+                    mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.VC_POS_MC)
+                    mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.SV_DATA_SB)
 
                     PrintToLogFile(Now.ToString & ": USB2CAN Interface opened")
                     VC_CLASSLIB.INTERFACE_CONNECTED = True
@@ -345,10 +345,10 @@ Public Class frmMain
                 mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.MC_ACK_VC)
                 mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.MC_DATA_VC)
                 mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.MC_ERR_VC)
-                mVC_CAN.AddFilterID(808)
-                mVC_CAN.AddFilterID(800)
-                mVC_CAN.AddFilterID(802)
-                mVC_CAN.AddFilterID(1520)
+                mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.VCA_INIT_MC)
+                mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.VC_INIT_MC)
+                mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.VC_POS_MC)
+                mVC_CAN.AddFilterID(VC_CLASSLIB.CanID.SV_DATA_SB)
 
                 VC_CLASSLIB.INTERFACE_CONNECTED = True
                 PrintToLogFile(Now.ToString & ": USB2CAN Interface opened")
