@@ -152,7 +152,7 @@ Module VC_CLASSLIB
         DistTen = 16
     End Enum
 
-    Friend Enum MikeSate As Byte  'States of MC10V05
+    Friend Enum MikeState As Byte  'States of MC10V05
         MikeNone = 0
         NoMike = 1
         MikeClosed = 2

@@ -620,7 +620,7 @@ Public Class frmMain
                         If MIKE_STATE <> bytState Then
 
                             MIKE_STATE = bytState
-                            If MIKE_STATE = 4 Then
+                            If MIKE_STATE = MikeState.MikeOpen Then
                                 PlaySoundMikeOpen()
                                 PrintToLogFile(Now.ToString() & ": Microfone opened (User)")
                             Else
@@ -630,7 +630,7 @@ Public Class frmMain
                                 If Enable Then
 
                                     'Oh, speach is falsely recognized, close mike
-                                    MIKE_STATE = 4
+                                    MIKE_STATE = MikeState.MikeOpen
                                     SendOpenMike()
                                     PrintToLogFile(Now.ToString() & ": Microfone opened (System)")
                                 Else
@@ -672,13 +672,13 @@ Public Class frmMain
                             Select Case bytCommand
                                 ' Position 0 maps to slot 0, which holds the position from before
                                 ' the last move.
-                                Case 2
+                                Case VCCommand.CmdReturn
                                     PrintToLogFile(Now.ToString() & ": Command return")
                                     StartPositioning(0)
-                                Case 4
+                                Case VCCommand.CmdStop
                                     PrintToLogFile(Now.ToString() & ": Command stop")
                                     PlaySoundConfirm()
-                                Case 8
+                                Case VCCommand.CmdMove
                                     PrintToLogFile(Now.ToString() & ": Command move")
                                     ' Repeats the last move. LastDuration was zeroed above if the
                                     ' arm was moving, and StartMovement ignores a zero duration,
@@ -702,13 +702,13 @@ Public Class frmMain
                                 SELECTED_DIRECTION = 0
 
                                 'New command send, set SELECTED_COMMAND to NoCommand
-                                If bytDistance < 8 Then
+                                If bytDistance < VCDistance.DistFive Then
                                     ' New speed is selected
                                     Select Case SELECTED_COMMAND
 
                                         ' Words 1/2/4 map to speed 1/2/3. Other words leave the
                                         ' speed as it is but still confirm.
-                                        Case 1
+                                        Case VCCommand.CmdSpeed
                                             Select Case bytDistance
                                                 Case 1
                                                     SELECTED_SPEED_INDEX = 1
@@ -719,14 +719,14 @@ Public Class frmMain
                                             End Select
                                             PlaySoundConfirm()
                                             PrintToLogFile(Now.ToString() & ": Select speed: " & SELECTED_SPEED_INDEX)
-                                        Case 16
+                                        Case VCCommand.CmdSave
 
                                             ' SavePosition maps 1/2/4 to slots 1 to 3 and any
                                             ' other word to slot 0, which is the "return" slot.
                                             SavePosition(bytDistance)
                                             PlaySoundConfirm()
 
-                                        Case 32
+                                        Case VCCommand.CmdRestore
                                             'StartPositioning
                                             StartPositioning(bytDistance)
 
@@ -765,14 +765,14 @@ Public Class frmMain
                                     Select Case SELECTED_DIRECTION
                                         ' 64 and 128 are up/down modifiers held until left or
                                         ' right follows. Any other word clears the selection.
-                                        Case 64 'Combination with up
+                                        Case VCDirection.DirModifyUpper 'Combination with up
                                             Select Case bytDirection
 
-                                                Case 1
+                                                Case VCDirection.DirLeft
                                                     ' Combinations use the duration column of left/right
                                                     ' (1 or 2) and add the up or down speed.
                                                     StartMovement(SPEEDSETTINGS(SELECTED_SPEED_INDEX, 1), SPEEDSETTINGS(SELECTED_SPEED_INDEX, 3), 0, DURATION(DistanceToIndex(SELECTED_DISTANCE), 1))
-                                                Case 2
+                                                Case VCDirection.DirRight
                                                     StartMovement(SPEEDSETTINGS(SELECTED_SPEED_INDEX, 2) * -1, SPEEDSETTINGS(SELECTED_SPEED_INDEX, 3), 0, DURATION(DistanceToIndex(SELECTED_DISTANCE), 2))
                                                 Case Else
                                                     'Kombi deselect
@@ -782,21 +782,21 @@ Public Class frmMain
 
                                         Case 0 ' none selektet
                                             Select Case bytDirection
-                                                Case 64, 128
+                                                Case VCDirection.DirModifyUpper, VCDirection.DirModifyLower
                                                     SELECTED_DIRECTION = bytDirection
-                                                Case 1 ' left
+                                                Case VCDirection.DirLeft
                                                     ' SPEEDSETTINGS columns are 1 left, 2 right, 3 up, 4
                                                     ' down, 5 open, 6 close. Right, down and open are
                                                     ' negated. Example: distance word 4 gives index 3,
                                                     ' which is 1500 ms with the defaults.
                                                     StartMovement(SPEEDSETTINGS(SELECTED_SPEED_INDEX, 1), 0, 0, DURATION(DistanceToIndex(SELECTED_DISTANCE), 1))
-                                                Case 2 ' right
+                                                Case VCDirection.DirRight
                                                     StartMovement(SPEEDSETTINGS(SELECTED_SPEED_INDEX, 2) * -1, 0, 0, DURATION(DistanceToIndex(SELECTED_DISTANCE), 2))
-                                                Case 4 ' up
+                                                Case VCDirection.DirUp
                                                     StartMovement(0, SPEEDSETTINGS(SELECTED_SPEED_INDEX, 3), 0, DURATION(DistanceToIndex(SELECTED_DISTANCE), 3))
-                                                Case 8 ' down
+                                                Case VCDirection.DirDown
                                                     StartMovement(0, SPEEDSETTINGS(SELECTED_SPEED_INDEX, 4) * -1, 0, DURATION(DistanceToIndex(SELECTED_DISTANCE), 4))
-                                                Case 32 ' open
+                                                Case VCDirection.DirIn ' open
                                                     If DistanceToIndex(SELECTED_DISTANCE) <= 3 Then
                                                         StartMovement(0, 0, SPEEDSETTINGS(SELECTED_SPEED_INDEX, 5) * -1, DURATION(DistanceToIndex(SELECTED_DISTANCE), 5))
                                                     Else
@@ -807,16 +807,16 @@ Public Class frmMain
                                                         SendOpenMike()
                                                         PlaySoundCancel()
                                                     End If
-                                                Case 16 ' close
+                                                Case VCDirection.DirOut ' close
                                                     StartMovement(0, 0, SPEEDSETTINGS(SELECTED_SPEED_INDEX, 6), DURATION(DistanceToIndex(SELECTED_DISTANCE), 6))
 
                                             End Select
 
-                                        Case 128 'Combination with down
+                                        Case VCDirection.DirModifyLower 'Combination with down
                                             Select Case bytDirection
-                                                Case 1
+                                                Case VCDirection.DirLeft
                                                     StartMovement(SPEEDSETTINGS(SELECTED_SPEED_INDEX, 1), SPEEDSETTINGS(SELECTED_SPEED_INDEX, 4) * -1, 0, DURATION(DistanceToIndex(SELECTED_DISTANCE), 1))
-                                                Case 2
+                                                Case VCDirection.DirRight
                                                     StartMovement(SPEEDSETTINGS(SELECTED_SPEED_INDEX, 2) * -1, SPEEDSETTINGS(SELECTED_SPEED_INDEX, 4) * -1, 0, DURATION(DistanceToIndex(SELECTED_DISTANCE), 2))
                                                 Case Else
                                                     'Kombi deselect
@@ -1159,17 +1159,17 @@ Public Class frmMain
     Public Function DistanceToIndex(Distance As Byte) As Byte
 
         Select Case Distance
-            Case 0
+            Case VCDistance.DistNone
                 Return 0
-            Case 1
+            Case VCDistance.DistOne
                 Return 1
-            Case 2
+            Case VCDistance.DistTwo
                 Return 2
-            Case 4
+            Case VCDistance.DistThree
                 Return 3
-            Case 8
+            Case VCDistance.DistFive
                 Return 4
-            Case 16
+            Case VCDistance.DistTen
                 Return 5
             Case Else
                 Return 1
@@ -1351,10 +1351,10 @@ Public Class frmMain
                     ' States other than 2 and 4 leave the line unchanged.
                     Select Case MIKE_STATE
 
-                        Case 2
+                        Case MikeState.MikeClosed
                             'Mike in use
                             KTAPI.GPIOOFF(GPIO_Port.LEDMikeOpen)
-                        Case 4
+                        Case MikeState.MikeOpen
                             'mike open
                             KTAPI.GPIOON(GPIO_Port.LEDMikeOpen)
 
