@@ -13,7 +13,7 @@ Module VCLoader_CLASSLIB
 
     Delegate Sub SetLabelTextCallback(ByVal Caller As Form, ByVal lbl As Label, ByVal [text] As String)
     Delegate Sub SetTextBoxTextCallback(ByVal Caller As Form, ByVal tbox As TextBox, ByVal [text] As String)
-    Delegate Sub StartStopTimerkCallback(ByVal tmr As Timer)
+    Delegate Sub StartStopTimerCallback(ByVal tmr As Timer)
 
     Friend Enum GPIO As Byte
         LEDHeadset = 4
@@ -89,8 +89,8 @@ Module VCLoader_CLASSLIB
         If Caller.IsDisposed Then Exit Sub
 
         ' Always goes through Invoke, so the timer is touched only on the form's thread.
-        Dim StartStopTimerk As New StartStopTimerkCallback(AddressOf _StopTimer)
-        Caller.Invoke(StartStopTimerk, New Object() {tmr})
+        Dim StartStopTimer As New StartStopTimerCallback(AddressOf _StopTimer)
+        Caller.Invoke(StartStopTimer, New Object() {tmr})
 
     End Sub
 
@@ -102,8 +102,8 @@ Module VCLoader_CLASSLIB
         If Caller Is Nothing Then Exit Sub
         If Caller.IsDisposed Then Exit Sub
 
-        Dim StartStopTimerk As New StartStopTimerkCallback(AddressOf _StartTimer)
-        Caller.Invoke(StartStopTimerk, New Object() {tmr})
+        Dim StartStopTimer As New StartStopTimerCallback(AddressOf _StartTimer)
+        Caller.Invoke(StartStopTimer, New Object() {tmr})
 
     End Sub
 

@@ -178,7 +178,7 @@ Module VC_CLASSLIB
 
     Friend Sub StopTimer(ByVal Caller As Form, ByVal tmr As Timer)
         If Caller IsNot Nothing AndAlso Not Caller.IsDisposed Then
-            Dim d As New StartStopTimerkCallback(AddressOf _StopTimer)
+            Dim d As New StartStopTimerCallback(AddressOf _StopTimer)
             ' Invoke runs the call on the form's thread and waits for it. A missing or disposed
             ' form makes the call do nothing.
             Caller.Invoke(d, New Object() {tmr})
@@ -191,7 +191,7 @@ Module VC_CLASSLIB
 
     Friend Sub StartTimer(ByVal Caller As Form, ByVal tmr As Timer)
         If Caller IsNot Nothing AndAlso Not Caller.IsDisposed Then
-            Dim d As New StartStopTimerkCallback(AddressOf _StartTimer)
+            Dim d As New StartStopTimerCallback(AddressOf _StartTimer)
             Caller.Invoke(d, New Object() {tmr})
         End If
     End Sub
@@ -220,7 +220,7 @@ Module VC_CLASSLIB
     ''' <summary>
     ''' The signature must match _StopTimer and _StartTimer, which are invoked through it.
     ''' </summary>
-    Delegate Sub StartStopTimerkCallback(ByVal tmr As Timer)
+    Delegate Sub StartStopTimerCallback(ByVal tmr As Timer)
 
     Friend Class VCCanMessageReceivedEventArgs
         Inherits EventArgs
