@@ -221,7 +221,6 @@ Public Class VCLoaderMain
 
     Sub FindMike()
         Dim bFound = False
-        Dim timeNow = DateAndTime.Timer
         Dim searcher As ManagementObjectSearcher
         Dim instance As ManagementObject
         Dim collection As ManagementObjectCollection

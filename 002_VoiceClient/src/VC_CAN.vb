@@ -93,7 +93,6 @@ Public Class VC_CAN
         ' An upper bound of 1024 gives 1025 slots, so one read returns at most that many frames.
         Dim rcvMsgs(1024) As Ixxat.Vci3.Bal.Can.CanMessage
         Dim rcvCount As Integer
-        Dim Messages As Ixxat.Vci3.Bal.Can.CanMessage()
 
         Do While True
             ' The timeout wakes the loop every 100 ms even without traffic; the loop ends only
@@ -169,7 +168,6 @@ Public Class VC_CAN
     ''' out-of-range index returns Nothing.
     ''' </summary>
     Public Function GetDevice(Index As Integer) As Ixxat.Vci3.IVciDevice
-        Dim device As Ixxat.Vci3.IVciDevice
         Try
             Return _DeviceList(Index)
         Catch ex As Exception
@@ -429,7 +427,6 @@ Public Class VC_CAN
                 mWriter.Threshold = 1
 
                 mCanChn.Activate()                      ' finally activate the channel controller
-                Dim selfReceptivity As Boolean = mCanChn.ChannelStatus.IsActivated
 
                 ' prepare the message channel controller
                 Dim typeCancontrol As Type = GetType(Ixxat.Vci3.Bal.Can.ICanControl)     ' create Can Control
@@ -446,7 +443,7 @@ Public Class VC_CAN
                 ' byteCode is &H80000000 and byteMask is &HFFFFFFFF, with all 32 bits set.
                 byteCode = 1UI << 31
                 Dim byteMask As UInteger
-                byteMask = 4294967295
+                byteMask = UInteger.MaxValue
                 mCanCtl.SetAccFilter(Ixxat.Vci3.Bal.Can.CanFilter.Extended, byteCode, byteMask)
                 mCanCtl.StartLine()
 
@@ -515,7 +512,7 @@ Public Class VC_CAN
     ''' The payload is the single byte OnOff.
     ''' </summary>
     Friend Sub Send_SV_DATA_SB(ByVal OnOff As Byte)
-        Dim Data(0) As Byte
+        Dim Data As Byte()
 
 
         Dim writer As BinaryWriter
@@ -569,7 +566,7 @@ Public Class VC_CAN
     Friend Sub Send_VC_DATA_MC(ByVal Packet As Byte, ByVal LeftRight As SByte, _
                                                         ByVal UpDown As SByte, _
                                                         ByVal InOut As SByte)
-        Dim Data(5) As Byte
+        Dim Data As Byte()
 
         Dim writer As BinaryWriter
         Dim outStream As MemoryStream = New MemoryStream()
@@ -611,7 +608,7 @@ Public Class VC_CAN
                     ' prepare message to transmit.
                     msg.Identifier = Identifier
                     msg.DataLength = CByte(Data.Length)
-                    For ii As Integer = 0 To CByte(Data.Length) - 1
+                    For ii As Integer = 0 To Data.Length - 1
                         msg.Data(ii) = Data(ii)
                     Next
 

@@ -359,7 +359,7 @@ Module KTAPI
     ''' </summary>
     Friend Sub GPIOON(ByVal PortNo As Integer)
         If KTapiAvailable Then
-            Dim Value = KTAPI.Define.NativeMethods.SetGPIOValue(PortNo, 1)
+            KTAPI.Define.NativeMethods.SetGPIOValue(PortNo, 1)
         End If
     End Sub
 
@@ -386,7 +386,7 @@ Module KTAPI
 
     Friend Sub GPIOOFF(ByVal PortNo As Integer)
         If KTapiAvailable Then
-            Dim Value = KTAPI.Define.NativeMethods.SetGPIOValue(PortNo, 0)
+            KTAPI.Define.NativeMethods.SetGPIOValue(PortNo, 0)
         End If
     End Sub
 
@@ -395,7 +395,7 @@ Module KTAPI
     ''' </summary>
     Friend Sub SetGPIODir(ByVal PortNo As Integer)
         If KTapiAvailable Then
-            Dim Value = KTAPI.Define.NativeMethods.SetGPIOConfig(PortNo, 1)
+            KTAPI.Define.NativeMethods.SetGPIOConfig(PortNo, 1)
         End If
     End Sub
 

@@ -1558,8 +1558,7 @@ Public Class frmMain
     ''' Reverses the packing in Load. &amp;H41003039 gives "A12345", and 42 gives "000042".
     ''' </summary>
     Public Function GetSNString(Serial_Number As Integer) As String
-        Dim bytSN(3) As Byte
-        bytSN = BitConverter.GetBytes(Serial_Number)
+        Dim bytSN As Byte() = BitConverter.GetBytes(Serial_Number)
 
         If bytSN(3) = 0 Then
             Return Format(Serial_Number, "000000")
