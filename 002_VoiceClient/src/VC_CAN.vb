@@ -128,7 +128,7 @@ Public Class VC_CAN
 #End Region
 
 
-#Region "Connfuction"
+#Region "ConnFunction"
     ''' <summary>
     ''' Clears _DeviceList and reloads deviceList, which SelectDevice and GetDeviceSerialNumber
     ''' search. Returns the device count, or -1 after showing the error; the list then keeps any
@@ -403,17 +403,17 @@ Public Class VC_CAN
     Private Function InitSocket(
         ByVal canNo As Byte, _
      ByVal BitRate As Ixxat.Vci3.Bal.Can.CanBitrate) As Boolean
-        Dim baOj As Ixxat.Vci3.Bal.IBalObject = Nothing
+        Dim balObject As Ixxat.Vci3.Bal.IBalObject = Nothing
         Try
 
             Dim typeChannel As Type = GetType(Ixxat.Vci3.Bal.Can.ICanChannel)        ' This type will open a communication channel controller)
             If mDevice IsNot Nothing Then       ' is a device selected?
 
-                baOj = mDevice.OpenBusAccessLayer
+                balObject = mDevice.OpenBusAccessLayer
 
                 ' The channel gets a receive FIFO of 2048 messages and a transmit FIFO of 4, and
                 ' it is not opened exclusively.
-                mCanChn = CType(baOj.OpenSocket(canNo, typeChannel), Ixxat.Vci3.Bal.Can.ICanChannel)
+                mCanChn = CType(balObject.OpenSocket(canNo, typeChannel), Ixxat.Vci3.Bal.Can.ICanChannel)
 
                 ' initialize the channel
                 mCanChn.Initialize(2048, 4, False)
@@ -430,7 +430,7 @@ Public Class VC_CAN
 
                 ' prepare the message channel controller
                 Dim typeCancontrol As Type = GetType(Ixxat.Vci3.Bal.Can.ICanControl)     ' create Can Control
-                mCanCtl = CType(baOj.OpenSocket(canNo, typeCancontrol), Ixxat.Vci3.Bal.Can.ICanControl)
+                mCanCtl = CType(balObject.OpenSocket(canNo, typeCancontrol), Ixxat.Vci3.Bal.Can.ICanControl)
 
                 Dim OpMode As Byte
                 ' Accepts both 11-bit and 29-bit identifiers and delivers error frames.
@@ -457,7 +457,7 @@ Public Class VC_CAN
             Return False
         Finally
             ' The channel and the control stay open without the bus access layer.
-            DisposeVciObject(baOj)
+            DisposeVciObject(balObject)
         End Try
 
 
@@ -591,7 +591,7 @@ Public Class VC_CAN
 
 #End Region
 
-#Region "CanSendded"
+#Region "CanSend"
     ''' <summary>
     ''' Frames are dropped without notice when no writer exists, the bus is off or in error, or the
     ''' channel is inactive, and any exception is swallowed. Data may hold at most 8 bytes.

@@ -102,7 +102,7 @@ Public Class VC_TCPIP
       Dim infoData() As Byte
       Dim dataSize As Integer
       Dim received As Integer
-      Dim messageStart As Integer
+      Dim messageSize As Integer
       Dim readPosition As Integer
       Dim conChanged As VC_CLASSLIB.VCTcpIPConnectionChangeEventArgs
 
@@ -137,7 +137,7 @@ Public Class VC_TCPIP
                   'Get the message size.
                   dataSize = BitConverter.ToInt32(infoData, 0)
                   ' Keeps the declared size, since dataSize is counted down while reading.
-                  messageStart = dataSize
+                  messageSize = dataSize
 
                   readPosition = 0
                   'Get all of the packets for a msg.
@@ -155,7 +155,7 @@ Public Class VC_TCPIP
                   ' Only messages that declare 6 or 7 bytes are raised; others are read in full
                   ' and dropped. The whole buffer is passed, so bytes past the message length are
                   ' left over from earlier reads.
-                  If dataSize = 0 AndAlso (messageStart = 7 Or messageStart = 6) Then
+                  If dataSize = 0 AndAlso (messageSize = 7 Or messageSize = 6) Then
                      RaiseEvent MessageReceived(Me, infoData)
                   End If
                ElseIf clientSocket.Poll(0, SelectMode.SelectRead) AndAlso clientSocket.Available = 0 Then

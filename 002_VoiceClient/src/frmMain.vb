@@ -179,11 +179,11 @@ Public Class frmMain
                            ".log"
 
             ' Empty means first start: ask for the serial and model.
-            Dim tmp As String = CStr(savedSettings.GetValue("SerialNumber", ""))
+            Dim SN As String = CStr(savedSettings.GetValue("SerialNumber", ""))
 
             VC_CLASSLIB.Model = CInt(savedSettings.GetValue("Model", 0))
 
-            If tmp = "" Then
+            If SN = "" Then
                 Dim xdlg As New dgSelectModel
 
                 If xdlg.ShowDialog = DialogResult.Cancel OrElse Trim(xdlg.edSeriennummer.Text) = "" Then
@@ -191,7 +191,7 @@ Public Class frmMain
                     Application.Exit()
                     Exit Sub
                 Else
-                    tmp = xdlg.edSeriennummer.Text
+                    SN = xdlg.edSeriennummer.Text
 
                     If xdlg.rdStandard.Checked Then
                         VC_CLASSLIB.Model = 0
@@ -204,18 +204,18 @@ Public Class frmMain
             End If
 
 
-            'convert tmp to Int
+            'convert SN to Int
             Dim intSerial As Integer
             ' Packs the serial into an Integer. A leading character with code 64 or more goes into
             ' the high byte and the digits fill the low three bytes. Example: "A12345" gives &H41
             ' and &H003039, so the result is &H41003039.
             Dim Bytes(3) As Byte
 
-            If Asc(xLeft(tmp, 1)) >= 64 Then
-                intSerial = Val(Mid(tmp, 2))
-                Bytes(3) = Asc(xLeft(tmp, 1))
+            If Asc(xLeft(SN, 1)) >= 64 Then
+                intSerial = Val(Mid(SN, 2))
+                Bytes(3) = Asc(xLeft(SN, 1))
             Else
-                intSerial = Val(tmp)
+                intSerial = Val(SN)
                 Bytes(3) = BitConverter.GetBytes(intSerial)(3)
             End If
             Bytes(0) = BitConverter.GetBytes(intSerial)(0)
