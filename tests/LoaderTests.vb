@@ -14,7 +14,7 @@ Public Class LoaderTests
     End Function
 
     <Fact>
-    Sub L1_FirstStartAsksSerialAndModelStoresThemPackedAndShowsThem_EmptySerialQuits()
+    Sub FirstStartAsksSerialAndModelStoresThemPackedAndShowsThem_EmptySerialQuits()
         StoreSerial(Nothing)
         AnswerDialog(Of dgSelectModel)(Sub(d) d.edSeriennummer.Text = "")
         Dim messages As New List(Of String)
@@ -42,7 +42,7 @@ Public Class LoaderTests
     End Sub
 
     <Fact>
-    Sub L2_GpioBoardOpensAndLedsAreCleared()
+    Sub GpioBoardOpensAndLedsAreCleared()
         StoreSerial("1000")
         VCLoader.KTAPI.SetGPIOValue(5, 1)
         VCLoader.KTAPI.SetGPIOValue(14, 1)
@@ -54,7 +54,7 @@ Public Class LoaderTests
     End Sub
 
     <Fact>
-    Sub L3_UpdateFromStickReplacesCopiesBlinksAndEndsWithLed5_FailedCopyIsShown()
+    Sub UpdateFromStickReplacesCopiesBlinksAndEndsWithLed5_FailedCopyIsShown()
         StoreSerial("1000")
         NewWorkDir()
         For Each folder In {"e:\odp-s3", "e:\vc", "e:\vcloader", "d:\vc"}
@@ -88,7 +88,7 @@ Public Class LoaderTests
     End Sub
 
     <Fact>
-    Sub L5_WaitsForHeadsetThenStartsClientAndSpeechEngineAndExits()
+    Sub WaitsForHeadsetThenStartsClientAndSpeechEngineAndExits()
         StoreSerial("1000")
         Dim loader = StartLoader()
         Assert.True(WaitFor(Function() loader.lblStatus.Text = "Waiting for headset or Update"))
@@ -104,7 +104,7 @@ Public Class LoaderTests
     End Sub
 
     <Fact>
-    Sub L6_ClosingClearsTheLeds()
+    Sub ClosingClearsTheLeds()
         StoreSerial("1000")
         Dim loader = StartLoader()
         VCLoader.KTAPI.SetGPIOValue(4, 1)

@@ -53,7 +53,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V1_FirstStartAsksSerialAndModelAndShowsThem_CancelOrEmptySerialQuits()
+    Sub FirstStartAsksSerialAndModelAndShowsThem_CancelOrEmptySerialQuits()
         StoreSerial(Nothing)
         AnswerDialog(Of dgSelectModel)(Sub(d) d.edSeriennummer.Text = "A12345", cancel:=True)
         Dim messages As New List(Of String)
@@ -87,7 +87,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V3_FirstAdapterIsOpenedAndShown_NoneIsLogged()
+    Sub FirstAdapterIsOpenedAndShown_NoneIsLogged()
         StoreSerial("1000")
         Start()
         Assert.Equal("True", Client.lblUSB2CANState.Text)
@@ -101,7 +101,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V4_AdapterPluggedInAndPulledOutWhileRunning()
+    Sub AdapterPluggedInAndPulledOutWhileRunning()
         StoreSerial("1000")
         Start(adapterListed:=False)
         File.WriteAllText("vci-devices.txt", Adapter)
@@ -114,7 +114,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V5_InitCarriesSerialUntilAckThenVersionDecidesAndSilenceDisconnects()
+    Sub InitCarriesSerialUntilAckThenVersionDecidesAndSilenceDisconnects()
         StoreSerial("A12345", 1)
         Bus.Answer = False
         Start()
@@ -135,7 +135,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V6_IdleDataCycleSendsZeroSpeedsWithRisingPacketNumbers()
+    Sub IdleDataCycleSendsZeroSpeedsWithRisingPacketNumbers()
         StoreSerial("1000")
         Start()
         Assert.True(Connected())
@@ -148,7 +148,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V2_ConfigFileVersion0FillsTables_Version1SelectsSpeed_NoneGivesDefaults()
+    Sub ConfigFileVersion0FillsTables_Version1SelectsSpeed_NoneGivesDefaults()
         StoreSerial("1000")
         Dim config As String = Application.StartupPath & "\VoiceClient.cfg"
         Try
@@ -177,7 +177,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V7_SpeechEngineConnectsSendsAndDisconnects()
+    Sub SpeechEngineConnectsSendsAndDisconnects()
         StoreSerial("1000")
         Start()
         Dim engine = Speak()
@@ -190,7 +190,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V8_SpeedWordSelectsSpeed_MoveRunsForItsDurationThenOpensMike()
+    Sub SpeedWordSelectsSpeed_MoveRunsForItsDurationThenOpensMike()
         StoreSerial("1000")
         Start()
         Dim engine = Speak()
@@ -211,7 +211,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V8_UpDownCombinationMovesBothAxes_OpeningBeyondLimitIsRefused()
+    Sub UpDownCombinationMovesBothAxes_OpeningBeyondLimitIsRefused()
         StoreSerial("1000")
         Start()
         Dim engine = Speak()
@@ -231,7 +231,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V8_SavedPositionIsTargetOfGoTo_ReturnGoesBack()
+    Sub SavedPositionIsTargetOfGoTo_ReturnGoesBack()
         StoreSerial("1000")
         Start()
         Dim engine = Speak()
@@ -256,7 +256,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V8_DirectionWithoutDistanceCancels_RepeatedPacketNumberStops()
+    Sub DirectionWithoutDistanceCancels_RepeatedPacketNumberStops()
         StoreSerial("1000")
         Start()
         Dim engine = Speak()
@@ -276,7 +276,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V9_MikeStatesAreShown_CloseDuringMotionBecomesOpen()
+    Sub MikeStatesAreShown_CloseDuringMotionBecomesOpen()
         StoreSerial("1000")
         Start()
         Dim engine = Speak()
@@ -300,7 +300,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V10_PendingSelectionIsCancelledOneSecondAfterTheLastPacket()
+    Sub PendingSelectionIsCancelledOneSecondAfterTheLastPacket()
         StoreSerial("1000")
         Start()
         Dim engine = Speak()
@@ -314,7 +314,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V11_PositioningEndsAfterFiveNonMovingFramesAndOpensMike()
+    Sub PositioningEndsAfterFiveNonMovingFramesAndOpensMike()
         StoreSerial("1000")
         Start()
         Dim engine = Speak()
@@ -333,7 +333,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V12_ErrorFrameWithBit0StopsRunningMove()
+    Sub ErrorFrameWithBit0StopsRunningMove()
         StoreSerial("1000")
         Start()
         Dim engine = Speak()
@@ -350,7 +350,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V13_HeadsetAndLedsFollowTheState()
+    Sub HeadsetAndLedsFollowTheState()
         StoreSerial("1000")
         Bus.Answer = False
         Start(soundCards:=UsbHeadset)
@@ -369,7 +369,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V14_V15_EachStartLogsToItsFile_StagedLoaderIsMoved()
+    Sub EachStartLogsToItsFile_StagedLoaderIsMoved()
         StoreSerial("1000")
         NewWorkDir()
         File.WriteAllText("d:\vc\vcloader.exe", "staged")
@@ -383,7 +383,7 @@ Public Class VoiceClientTests
     End Sub
 
     <Fact>
-    Sub V16_ClosingStopsEverythingAndLogsShutdown()
+    Sub ClosingStopsEverythingAndLogsShutdown()
         StoreSerial("1000")
         Start()
         Assert.True(Connected())
